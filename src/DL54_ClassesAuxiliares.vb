@@ -83,3 +83,12 @@ Public Class DL54_EstatisticaAlunoDisciplinas
     End Function
 
 End Class
+
+Public Class DL54_DisciplinaSimplesComNome
+    Public Property Sigla As String
+    Public Property NomeExtenso As String
+End Class
+
+''' <summary>The kind of assessment of a pupil's measures; nothing in this library reads its members yet.</summary>
+Public Class DL54_AvaliacaoMedidas
+End Class
