@@ -46,9 +46,11 @@ Namespace Global.Relatorios.Alunos.Reports
             Using doc As New PdfDocument
                 Dim page = doc.AddPage
                 Using gfx = XGraphics.FromPdfPage(page)
+                    ' WinAnsi writes the text as plain strings, so a reader of the PDF finds it.
+                    Dim opcoes As New XPdfFontOptions(PdfFontEncoding.WinAnsi)
                     Dim y = 50.0
-                    gfx.DrawString(EB209_RTP_PEI_PIT.Titulo(tipo), New XFont("DejaVu Sans", 16, XFontStyle.Bold), XBrushes.Black, 40, y)
-                    Dim fonte As New XFont("DejaVu Sans", 11)
+                    gfx.DrawString(EB209_RTP_PEI_PIT.Titulo(tipo), New XFont("DejaVu Sans", 16, XFontStyle.Bold, opcoes), XBrushes.Black, 40, y)
+                    Dim fonte As New XFont("DejaVu Sans", 11, XFontStyle.Regular, opcoes)
                     For Each linha In linhas
                         y += 20
                         gfx.DrawString(linha, fonte, XBrushes.Black, 40, y)
