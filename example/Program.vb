@@ -8,6 +8,7 @@ Imports GalmelioDal.IdentOrmModel
 Module Program
 
     Sub Main()
+        ' A school year of its own for each run, so that reruns do not mix their measures.
         Dim ano = 2000 + DateTime.Now.Second + 60 * (DateTime.Now.Minute Mod 10)
         Dim user = "exemplo", ip = "127.0.0.1"
 

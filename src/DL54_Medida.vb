@@ -36,17 +36,15 @@ End Class
 ''' The three fixed categories of measures, stored as IdCategoria 1, 2 and 3.
 ''' </summary>
 Public Class DL54_Medida_Categoria
-    Public Shared ReadOnly Universais As New DL54_Medida_Categoria(1, "Universal", "Universais")
-    Public Shared ReadOnly Seletivas As New DL54_Medida_Categoria(2, "Seletiva", "Seletivas")
-    Public Shared ReadOnly Adicionais As New DL54_Medida_Categoria(3, "Adicional", "Adicionais")
+    Public Shared ReadOnly Universais As New DL54_Medida_Categoria(1, "Universais")
+    Public Shared ReadOnly Seletivas As New DL54_Medida_Categoria(2, "Seletivas")
+    Public Shared ReadOnly Adicionais As New DL54_Medida_Categoria(3, "Adicionais")
 
     Public ReadOnly Property Id As Integer
-    Public ReadOnly Property Nome As String
     Public ReadOnly Property NomePlural As String
 
-    Private Sub New(id As Integer, nome As String, nomePlural As String)
+    Private Sub New(id As Integer, nomePlural As String)
         Me.Id = id
-        Me.Nome = nome
         Me.NomePlural = nomePlural
     End Sub
 
