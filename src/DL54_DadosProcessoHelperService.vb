@@ -207,6 +207,7 @@ Class DL54_DadosProcessoHelperService
         ' Loads the signalling record and case as well, with the requested questionnaire
         ' types.
         Dim dadosProcesso = GetDadosProcesso(idProcesso, getRTP, getPEI, getPIT)
+        If dadosProcesso Is Nothing Then Return Nothing
 
         Using db = DBFactory.OpenDbConnection()
             ' Uses a separate connection from the one GetDadosProcesso opened and closed; both
