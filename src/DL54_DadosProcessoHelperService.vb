@@ -201,9 +201,6 @@ Class DL54_DadosProcessoHelperService
     Friend Shared Function GetDadosProcessoComSubMedidas(idProcesso As Integer, idAluno As Integer, anoLetivo As Integer,
                                                          getRTP As Boolean, getPEI As Boolean, getPIT As Boolean) As DadosProcessoRaw
 
-        Dim idAlunoL As Integer = idAluno
-        Dim anoLetivoL As Integer = anoLetivo
-
         ' Loads the signalling record and case as well, with the requested questionnaire
         ' types.
         Dim dadosProcesso = GetDadosProcesso(idProcesso, getRTP, getPEI, getPIT)
@@ -212,10 +209,10 @@ Class DL54_DadosProcessoHelperService
         Using db = DBFactory.OpenDbConnection()
             ' Uses a separate connection from the one GetDadosProcesso opened and closed; both
             ' lists are chosen by student and school year, not by case.
-            dadosProcesso.SubMedidas = DL54_Service.GetSubMedidasValidadas(db, idAlunoL, anoLetivoL)
+            dadosProcesso.SubMedidas = DL54_Service.GetSubMedidasValidadas(db, idAluno, anoLetivo)
 
             dadosProcesso.FundamentacoesAlunoDisciplina =
-                db.SelectParam(Of DL54_FundamentacaoAlunoDisciplina)(Function(x) x.IdAluno = idAlunoL AndAlso x.AnoLetivo = anoLetivoL)
+                db.SelectParam(Of DL54_FundamentacaoAlunoDisciplina)(Function(x) x.IdAluno = idAluno AndAlso x.AnoLetivo = anoLetivo)
         End Using
 
         Return dadosProcesso
@@ -242,13 +239,12 @@ Class DL54_DadosProcessoHelperService
     ''' </summary>
     Friend Shared Function GetDadosProcesso(idProcesso As Integer, getSinalizacao As Boolean, getProcesso As Boolean,
                                             tiposQuestionarios As List(Of DL54_TipoQuestionario)) As DadosProcessoRaw
-        Dim idProcessoL As Integer = idProcesso
         Dim resultado As New DadosProcessoRaw
 
         Using db = DBFactory.OpenDbConnection()
 
             If getProcesso Then
-                resultado.Processo = db.GetByIdParam(Of DL54_Processo)(idProcessoL)
+                resultado.Processo = db.GetByIdParam(Of DL54_Processo)(idProcesso)
                 If resultado.Processo Is Nothing Then
                     Return Nothing
                 End If
@@ -263,7 +259,7 @@ Class DL54_DadosProcessoHelperService
                 End If
             End If
 
-            resultado.Medidas = db.Where(Of DL54_ProcessoMedidas)(Function(x) x.IdProcesso = idProcessoL)
+            resultado.Medidas = db.Where(Of DL54_ProcessoMedidas)(Function(x) x.IdProcesso = idProcesso)
 
             ' Collects the IdTipo values used to filter responsible staff; requesting only PEI
             ' adds nothing, so Responsaveis stays an empty list.
@@ -278,18 +274,18 @@ Class DL54_DadosProcessoHelperService
             ' empty default list.
             If tiposQuestionarios.Contains(DL54_TipoQuestionario.PIT) Then
                 tiposQ.Add(2)
-                resultado.Estagios = db.Where(Of DL54_Estagio)(Function(x) x.IdProcesso = idProcessoL)
+                resultado.Estagios = db.Where(Of DL54_Estagio)(Function(x) x.IdProcesso = idProcesso)
 
             End If
 
             ' With no types requested, Questionarios stays empty and no questionnaire query
             ' runs.
             If tiposQuestionarios.Any Then
-                resultado.Questionarios = QuestionarioRespostas_Service.GetRegistos(idProcessoL, tiposQuestionarios)
+                resultado.Questionarios = QuestionarioRespostas_Service.GetRegistos(idProcesso, tiposQuestionarios)
             End If
 
             If tiposQ.Any Then
-                resultado.Responsaveis = db.Where(Of DL54_Responsavel)(Function(x) x.IdProcesso = idProcessoL AndAlso Sql.In(x.IdTipo, tiposQ))
+                resultado.Responsaveis = db.Where(Of DL54_Responsavel)(Function(x) x.IdProcesso = idProcesso AndAlso Sql.In(x.IdTipo, tiposQ))
             End If
 
         End Using
