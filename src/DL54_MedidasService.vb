@@ -122,11 +122,10 @@ Public Class DL54_MedidasService
     ''' Returns the three categories in a fixed order: Universais, Seletivas, Adicionais.
     ''' </summary>
     Private Shared Function GetCategoriasMedidas() As List(Of DL54_Medida_Categoria)
-        Dim l As New List(Of DL54_Medida_Categoria) From {
+        Return New List(Of DL54_Medida_Categoria) From {
                                                         DL54_Medida_Categoria.Universais,
                                                         DL54_Medida_Categoria.Seletivas,
                                                         DL54_Medida_Categoria.Adicionais}
-        Return l
     End Function
 
     ''' <summary>
@@ -380,11 +379,9 @@ Public Class DL54_MedidasService
     End Function
 
     Public Shared Function GetNomeOrdemMedidasDictionary(idsMedidas As IEnumerable(Of Integer)) As Dictionary(Of Integer, DL54_MedidaNomeOrdem)
-        Dim x = GetNomeOrdemMedidas(idsMedidas)
-
         ' Grouping by Id keeps one entry per Id, so duplicate rows cannot make ToDictionary
         ' throw.
-        Return x.GroupBy(Function(t) t.Id).ToDictionary(Function(t) t.Key, Function(t) t.First)
+        Return GetNomeOrdemMedidas(idsMedidas).GroupBy(Function(t) t.Id).ToDictionary(Function(t) t.Key, Function(t) t.First)
     End Function
 
     ''' <summary>
