@@ -30,24 +30,24 @@ Public Class DL54_EstatisticaService
         ' category, so a pupil never gets the same category twice.
         cmd = String.Format(cmd, anoLetivo, idsAlunos.ToCsv)
 
-        Dim processos As Dictionary(Of Integer, List(Of Integer))
+        Dim categoriasPorAluno As Dictionary(Of Integer, List(Of Integer))
         Using dbc = IdentDataConnection.DBFactory.OpenDbConnection
 
             ' Lookup groups rows by the first column, so each IdAluno maps to the list of its
             ' IdCategoria values.
-            processos = dbc.Lookup(Of Integer, Integer)(cmd)
+            categoriasPorAluno = dbc.Lookup(Of Integer, Integer)(cmd)
 
             ' Walking the input list keeps the caller's order. Pupils with no decided measure
             ' in an active process are left out, and a repeated id gives a repeated entry.
             For Each idAluno In idsAlunos
 
-                If Not processos.ContainsKey(idAluno) Then
+                If Not categoriasPorAluno.ContainsKey(idAluno) Then
                     Continue For
                 End If
 
                 Dim aMedidas = New DL54_EstatisticaAlunoMedidas() _
                                 With {.IdAluno = idAluno,
-                                    .CategoriasMedidas = processos(idAluno).Select(Function(x) DL54_Medida_Categoria.FromID(x)).ToList}
+                                    .CategoriasMedidas = categoriasPorAluno(idAluno).Select(Function(x) DL54_Medida_Categoria.FromID(x)).ToList}
 
                 returnList.Add(aMedidas)
 
